@@ -645,7 +645,7 @@ Public Class frmMT0601
         Dim strKubn As String
 
         ' 区分毎の件数 を求める
-        While (Not FileSystem.EOF(lngFr_S))
+        While (Not Microsoft.VisualBasic.FileSystem.EOF(lngFr_S))
 
             strLineData = LineInput(lngFr_S)
 

@@ -1,0 +1,34 @@
+#!/usr/bin/env bash
+# Installs what is missing, starts PostgreSQL 15 with the project's role, databases and schema,
+# and builds the serial-port stand-in (stubs/handy/ptymodem.so). Sourced by test.sh and start.sh.
+set -euo pipefail
+ROOT="$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)"
+
+need=()
+for p in mono-complete xvfb xauth lrzsz socat fonts-noto-cjk postgresql-15 gcc; do
+    dpkg -s "$p" >/dev/null 2>&1 || need+=("$p")
+done
+if [ ${#need[@]} -gt 0 ]; then
+    apt-get update -qq
+    DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${need[@]}" >/dev/null
+fi
+
+pg_lsclusters -h | grep -q '^15 *main.*online' || pg_ctlcluster 15 main start
+as_pg() { su postgres -c "psql -qtAX $*"; }
+[ "$(as_pg "-c \"SELECT 1 FROM pg_roles WHERE rolname = 'daldevia'\"")" = 1 ] ||
+    as_pg "-c \"CREATE ROLE daldevia LOGIN PASSWORD 'daldevia'\""
+for db in daldevia daldevia_test; do
+    [ "$(as_pg "-c \"SELECT 1 FROM pg_database WHERE datname = '$db'\"")" = 1 ] ||
+        as_pg "-c \"CREATE DATABASE $db OWNER daldevia ENCODING 'UTF8' TEMPLATE template0\""
+    PGPASSWORD=daldevia psql -qX -h localhost -U daldevia -d "$db" -v ON_ERROR_STOP=1 \
+        -f "$ROOT/src/SQL/DALDEVIA.sql" >/dev/null
+done
+
+gcc -shared -fPIC -O2 -o "$ROOT/stubs/handy/ptymodem.so" "$ROOT/stubs/handy/ptymodem.c" -ldl
+
+# a display for the program and the tests: the one given, or an Xvfb of our own
+if [ -z "${DISPLAY:-}" ]; then
+    export DISPLAY=:77
+    [ -e /tmp/.X11-unix/X77 ] || { Xvfb "$DISPLAY" -screen 0 1280x1024x24 -nolisten tcp >/dev/null 2>&1 & sleep 2; }
+fi
+export MONO_IOMAP=all

@@ -1,0 +1,25 @@
+Namespace My
+
+    '******************************************************************************
+    '*　処理概要   :　アプリケーションの起動設定　メインフォーム frmMT0601
+    '*　備考       :
+    '******************************************************************************
+    Partial Friend Class MyApplication
+
+        <Global.System.Diagnostics.DebuggerStepThroughAttribute()> _
+        Public Sub New()
+            MyBase.New(Global.Microsoft.VisualBasic.ApplicationServices.AuthenticationMode.Windows)
+            Me.IsSingleInstance = False
+            Me.EnableVisualStyles = True
+            Me.SaveMySettingsOnExit = False
+            Me.ShutDownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
+        End Sub
+
+        <Global.System.Diagnostics.DebuggerStepThroughAttribute()> _
+        Protected Overrides Sub OnCreateMainForm()
+            Me.MainForm = Global.DALDEVIA.frmMT0601
+        End Sub
+
+    End Class
+
+End Namespace

@@ -1,0 +1,50 @@
+-- DALDEVIA ハンディー受信処理 (MT0601) のデータベース定義
+-- 何度流しても良いように IF NOT EXISTS で作成する
+
+-- 店舗マスタ
+CREATE TABLE IF NOT EXISTS TENPO (
+    KAISYA  integer     NOT NULL,
+    CD      integer     NOT NULL,
+    NM      varchar(40) NOT NULL DEFAULT '',
+    PRIMARY KEY (KAISYA, CD)
+);
+
+-- 仕入先マスタ
+CREATE TABLE IF NOT EXISTS SIIRE (
+    KAISYA  integer     NOT NULL,
+    CD      integer     NOT NULL,
+    NM      varchar(40) NOT NULL DEFAULT '',
+    PRIMARY KEY (KAISYA, CD)
+);
+
+-- 部門マスタ
+CREATE TABLE IF NOT EXISTS BUMON (
+    KAISYA  integer     NOT NULL,
+    CD      integer     NOT NULL,
+    NM      varchar(40) NOT NULL DEFAULT '',
+    PRIMARY KEY (KAISYA, CD)
+);
+
+-- 商品マスタ (DELDATE 0 以外は削除済み)
+CREATE TABLE IF NOT EXISTS SYOHN (
+    KAISYA  integer     NOT NULL,
+    TENPO   integer     NOT NULL,
+    CD      bigint      NOT NULL,
+    NM      varchar(40) NOT NULL DEFAULT '',
+    HINBAN  varchar(20) NOT NULL DEFAULT '',
+    COLOR   varchar(20) NOT NULL DEFAULT '',
+    COLONO  integer     NOT NULL DEFAULT 0,
+    SSIZE   varchar(20) NOT NULL DEFAULT '',
+    SIZENO  integer     NOT NULL DEFAULT 0,
+    DELDATE integer     NOT NULL DEFAULT 0,
+    PRIMARY KEY (KAISYA, TENPO, CD)
+);
+
+-- その他名マスタ (IDX 8:カラー 6:サイズ 3:季節)
+CREATE TABLE IF NOT EXISTS SONOTA (
+    KAISYA  integer     NOT NULL,
+    IDX     integer     NOT NULL,
+    CD      integer     NOT NULL,
+    NM      varchar(40) NOT NULL DEFAULT '',
+    PRIMARY KEY (KAISYA, IDX, CD)
+);
