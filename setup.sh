@@ -5,7 +5,7 @@ set -euo pipefail
 ROOT="$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)"
 
 need=()
-for p in mono-complete xvfb xauth lrzsz socat fonts-noto-cjk postgresql-15 gcc; do
+for p in mono-complete xvfb xauth lrzsz socat fonts-ipafont-gothic postgresql-15 gcc; do
     dpkg -s "$p" >/dev/null 2>&1 || need+=("$p")
 done
 if [ ${#need[@]} -gt 0 ]; then

@@ -38,25 +38,3 @@ Namespace cls共通
         Public mintPassWord As Integer
     End Class
 End Namespace
-Public Module modPending
-    Public gobjSerialPort As System.IO.Ports.SerialPort
-    Public gstrErrMsg(7) As String
-    Public gudtRcvInfo As RcvInfo
-    Public Structure RcvInfo
-        Dim strFileName As String
-        Dim intSize As Integer
-        Dim dtmStart As Date?
-        Dim dtmEnd As Date?
-        Dim strStatus As String
-    End Structure
-    Public Sub Set_Crctab16()
-    End Sub
-    Public Function fncPortOpen(ByVal strPort As String, ByVal intBaud As Integer) As String
-        Return "未実装"
-    End Function
-    Public Sub fncPortClose()
-    End Sub
-    Public Function YRecv() As Integer
-        Return 1
-    End Function
-End Module

@@ -18,20 +18,26 @@ Public Module modProgram
     Public gstrDir As String                        '==== プログラムのフォルダ ====
     Public frmMain As DALDEVIA.frmMT0601
     Private mthrUI As Thread
-    Private mblnBusy As Boolean
+    Private mintBusy As Integer                     '==== 実行中の操作の数 ====
     Private mblnStarted As Boolean
     Private Const TIMEOUT_MS As Integer = 60000
+
+    Private mobjPort As Process                     '==== 通信ポートの代役 (socat) ====
 
     '=== テストプロセスの入口 ===
     Public Sub Main(ByVal args() As String)
         Dim objType As Type = Type.GetType(args(0))
+        Dim intExit As Integer = 0
         Try
             objType.GetMethod(args(1)).Invoke(Activator.CreateInstance(objType), Nothing)
         Catch ex As TargetInvocationException
             Console.Error.WriteLine(ex.InnerException.ToString)
-            Environment.Exit(1)
+            intExit = 1
         End Try
-        Environment.Exit(0)
+        If mobjPort IsNot Nothing Then
+            mobjPort.Kill()
+        End If
+        Environment.Exit(intExit)
     End Sub
 
     '******************************************************************************
@@ -58,7 +64,8 @@ Public Module modProgram
         objInfo.RedirectStandardOutput = True
         objInfo.RedirectStandardError = True
         objInfo.EnvironmentVariables("MONO_IOMAP") = "all"
-        objInfo.EnvironmentVariables("LD_PRELOAD") = Path.GetFullPath(Path.Combine(strBase, "../../../../../stubs/handy/ptymodem.so"))
+        objInfo.EnvironmentVariables("DALDEVIA_ROOT") = Path.GetFullPath(Path.Combine(strBase, "../../../../.."))
+        objInfo.EnvironmentVariables("LD_PRELOAD") = objInfo.EnvironmentVariables("DALDEVIA_ROOT") & "/stubs/handy/ptymodem.so"
         Using objProc As Process = Process.Start(objInfo)
             Dim objOut = objProc.StandardOutput.ReadToEndAsync()
             Dim objErr = objProc.StandardError.ReadToEndAsync()
@@ -104,12 +111,12 @@ Public Module modProgram
 
     '=== 画面のスレッドで非同期に実行 (ダイアログが開いても待たない) ===
     Public Sub subAsync(ByVal objAction As Action)
-        mblnBusy = True
+        Interlocked.Increment(mintBusy)
         frmMain.BeginInvoke(Sub()
                                 Try
                                     objAction()
                                 Finally
-                                    mblnBusy = False
+                                    Interlocked.Decrement(mintBusy)
                                 End Try
                             End Sub)
     End Sub
@@ -163,7 +170,7 @@ Public Module modProgram
                          If Not mblnStarted Then
                              mblnStarted = fncUI(Function() frmMain.lblStatus.Text = "" AndAlso frmMain.btn01.Visible)
                          End If
-                         Return mblnStarted AndAlso Not mblnBusy
+                         Return mblnStarted AndAlso mintBusy = 0
                      End Function)
         If fncMsgBox() IsNot Nothing Then
             Assert.True(False, "メッセージ: " & fncMsg())
@@ -182,6 +189,30 @@ Public Module modProgram
     '=== プログラムのフォルダのファイル ===
     Public Function fncPath(ByVal strName As String) As String
         Return Path.Combine(gstrDir, strName.Replace("\", "/"))
+    End Function
+
+    '=== ハンディーターミナルの代役 (stubs/handy/handy.sh): 通信ポートの用意と ファイルの送信 ===
+    Public Sub subPort()
+        mobjPort = Process.Start("bash", fncHandy("port"))
+        subWaitUntil(Function() File.Exists(fncPath("COM1")))
+    End Sub
+
+    Public Sub subTerminal(ParamArray strFiles() As String)
+        fncShell(fncHandy("send") & " " & String.Join(" ", strFiles) & " 2>/dev/null")
+    End Sub
+
+    Public Function fncHandy(ByVal strMode As String) As String
+        Return Environment.GetEnvironmentVariable("DALDEVIA_ROOT") & "/stubs/handy/handy.sh " & strMode & " " & gstrDir
+    End Function
+
+    Public Function fncShell(ByVal strCommand As String) As Integer
+        Dim objInfo As New ProcessStartInfo("bash", "-c """ & strCommand.Replace("""", "\""") & """")
+        objInfo.WorkingDirectory = gstrDir
+        objInfo.UseShellExecute = False
+        Using objProc As Process = Process.Start(objInfo)
+            Assert.True(objProc.WaitForExit(TIMEOUT_MS), strCommand)
+            Return objProc.ExitCode
+        End Using
     End Function
 
     '=== プログラムのフォルダにファイルを作成 (行ごと) ===
