@@ -20,7 +20,7 @@ as_pg() { su postgres -c "psql -qtAX $*"; }
 for db in daldevia daldevia_test; do
     [ "$(as_pg "-c \"SELECT 1 FROM pg_database WHERE datname = '$db'\"")" = 1 ] ||
         as_pg "-c \"CREATE DATABASE $db OWNER daldevia ENCODING 'UTF8' TEMPLATE template0\""
-    PGPASSWORD=daldevia psql -qX -h localhost -U daldevia -d "$db" -v ON_ERROR_STOP=1 \
+    PGOPTIONS=--client-min-messages=warning PGPASSWORD=daldevia psql -qX -h localhost -U daldevia -d "$db" -v ON_ERROR_STOP=1 \
         -f "$ROOT/src/SQL/DALDEVIA.sql" >/dev/null
 done
 

@@ -1,8 +1,4 @@
 ' 後続の課題で実装する型の宣言のみ (ビルド用)
-Public Class frmToDB
-    Inherits Form
-    Friend grpURIdat As New GroupBox
-End Class
 Public Class frmSetting
     Inherits Form
 End Class

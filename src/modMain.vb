@@ -158,6 +158,19 @@ Public Module modMain
     End Function
 
     '******************************************************************************
+    '*　処理概要   :　受信データ 1 件の 14 項目の桁数 (Handy_B.xml: frmMT0601.gudtMyIni)
+    '******************************************************************************
+    Public Function fncFieldWidths() As Integer()
+
+        With frmMT0601.gudtMyIni
+            Return New Integer() {CInt(.Xml桁数_区分), CInt(.Xml桁数_店番), CInt(.Xml桁数_号機), CInt(.Xml桁数_汎用), _
+                CInt(.Xml桁数_JAN), CInt(.Xml桁数_数量), CInt(.Xml桁数_日付), CInt(.Xml桁数_時刻), CInt(.Xml桁数_担当), _
+                CInt(.Xml桁数_仕入先), CInt(.Xml桁数_帳合先), CInt(.Xml桁数_原価), CInt(.Xml桁数_売価), CInt(.Xml桁数_部門FLG)}
+        End With
+
+    End Function
+
+    '******************************************************************************
     '*　処理概要   :　作業フォルダの作成　受信履歴(HtRecv.txt)に本部送信結果を追加
     '*　備考       :　送信日時が空の時はフォルダの作成のみ
     '******************************************************************************

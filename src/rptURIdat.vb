@@ -18,11 +18,7 @@ Public Class rptURIdat
 
         Using MyReader As New TextFieldParser(strFileName)
             MyReader.TextFieldType = FieldType.FixedWidth
-            With frmMT0601.gudtMyIni
-                MyReader.SetFieldWidths(CInt(.Xml桁数_区分), CInt(.Xml桁数_店番), CInt(.Xml桁数_号機), CInt(.Xml桁数_汎用), _
-                    CInt(.Xml桁数_JAN), CInt(.Xml桁数_数量), CInt(.Xml桁数_日付), CInt(.Xml桁数_時刻), CInt(.Xml桁数_担当), _
-                    CInt(.Xml桁数_仕入先), CInt(.Xml桁数_帳合先), CInt(.Xml桁数_原価), CInt(.Xml桁数_売価), CInt(.Xml桁数_部門FLG))
-            End With
+            MyReader.SetFieldWidths(fncFieldWidths())
             While Not MyReader.EndOfData
                 Try
                     dtbUri.Rows.Add(MyReader.ReadFields())

@@ -48,3 +48,26 @@ CREATE TABLE IF NOT EXISTS SONOTA (
     NM      varchar(40) NOT NULL DEFAULT '',
     PRIMARY KEY (KAISYA, IDX, CD)
 );
+
+-- 本部 受信データ (F7 本部送信): 1 件ごとに Handy_B.xml の桁数で 14 項目に分けて格納
+CREATE TABLE IF NOT EXISTS HONBU_RECV (
+    ID        serial      PRIMARY KEY,
+    DATA_KBN  char(1)     NOT NULL,         -- H: ハンディー受信データ(HtALL.dat) U: 売上データ(UriALL.dat)
+    KAISYA    integer     NOT NULL,         -- 会社 (初期設定)
+    TANMATU   integer     NOT NULL,         -- 端末 (初期設定)
+    KUBN      varchar(20) NOT NULL,
+    TENPO     varchar(20) NOT NULL,
+    HT_NUM    varchar(20) NOT NULL,
+    HANYOU    varchar(20) NOT NULL,
+    JAN       varchar(20) NOT NULL,
+    KOSU      varchar(20) NOT NULL,
+    YYMMDD    varchar(20) NOT NULL,
+    HHMMSS    varchar(20) NOT NULL,
+    TANTO     varchar(20) NOT NULL,
+    SIIRE     varchar(20) NOT NULL,
+    CYOUAI    varchar(20) NOT NULL,
+    GENKA     varchar(20) NOT NULL,
+    BAIKA     varchar(20) NOT NULL,
+    BUMON_FLG varchar(20) NOT NULL,
+    SEND_DATE timestamp   NOT NULL          -- 送信日時
+);
