@@ -1004,6 +1004,7 @@ Public Class frmMT0601
         ' btn04 is visible only in the Shift settings bar. btn03 can be clicked there after a
         ' wrong password re-shows it, and this branch restores the normal bar.
         If btn04.Visible Then
+            btn02.Visible = True
             btn03.Visible = True
             btn05.Visible = True
             btn07.Visible = True

@@ -37,7 +37,11 @@ Public Module modProgram
         If mobjPort IsNot Nothing Then
             mobjPort.Kill()
         End If
-        Environment.Exit(intExit)
+        _exit(intExit)
+    End Sub
+
+    '=== 動いているプログラムの後始末を待たずに終了 (Mono の終了処理は 画面のスレッドのファイナライザで止まる) ===
+    <Runtime.InteropServices.DllImport("libc")> Private Sub _exit(ByVal intCode As Integer)
     End Sub
 
     '******************************************************************************
