@@ -54,12 +54,14 @@ Public Class ReceiveTests
         Assert.Equal(" ????,ﾃﾞｰﾀ無", fncUI(Function() frmMain.lsv履歴.Items(0).Text & "," & frmMain.lsv履歴.Items(0).SubItems(10).Text))
     End Sub
 
-    '=== 待機中の 中止(F3) と 終了(F1) ===
+    '=== ターミナル側の中止 (CAN CAN) の後は待機を続け、待機中の 中止(F3) と 終了(F1) で終わる ===
     <Fact> Public Sub 受信_中止()
         If fncInProgram(Me) Then Return
         fncStart()
         subPort()
         subKey(Keys.F11)
+        fncShell("head -c 1 COM1.handy > /dev/null; printf '\030\030' > COM1.handy")
+        subWaitUntil(Function() File.Exists(fncPath("Handy/Handy.Log")) AndAlso File.ReadAllText(fncPath("Handy/Handy.Log")).Contains("Ret=3"))
         subKey(Keys.F3)
         subIdle()
         Assert.Equal("受信を中止しました True", fncUI(Function() frmMain.lblStatus.Text & " " & frmMain.btn11.Enabled))

@@ -184,8 +184,14 @@ Public Module modProgram
 
     Public Sub subWaitUntil(ByVal objCond As Func(Of Boolean))
         Dim objWatch As Stopwatch = Stopwatch.StartNew()
-        Do Until objCond()
-            Assert.True(objWatch.ElapsedMilliseconds < TIMEOUT_MS, "時間切れ")
+        Do
+            Try
+                If objCond() Then
+                    Return
+                End If
+            Catch ex As InvalidOperationException       '=== 画面のスレッドがフォームの一覧を変えている間 ===
+            End Try
+            Assert.True(objWatch.ElapsedMilliseconds < TIMEOUT_MS, "時間切れ " & New StackTrace().ToString)
             Thread.Sleep(50)
         Loop
     End Sub
