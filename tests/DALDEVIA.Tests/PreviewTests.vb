@@ -34,7 +34,7 @@ Public Class PreviewTests
                  "21000020100000000004901234567890000072612161015000042000123000000000010000001500", _
                  "50000010100000000004901234567890000012612161015000042000999000000000000000000000", _
                  "41000010100001000020000000000012000042612161015000042000000000000000000000000001")
-        fncStart()
+        subStart()
         Dim strPages()() As String = fncPreview()
 
         Assert.Equal({"ハンディー受信データ一覧", "売上データ一覧"}, strPages.Select(Function(p) p(0)))
@@ -51,7 +51,7 @@ Public Class PreviewTests
         subSetIni("初期設定.xml", "XmlColorNameType", "0")
         subSetIni("初期設定.xml", "XmlSizeNameType", "0")
         subWrite("Handy/Data_Bak/H261216101500.dat", ReceiveTests.HT10)
-        fncStart()
+        subStart()
         Assert.Equal("春", fncUI(Function() DALDEVIA.fncGetNM_MyTable(DALDEVIA.gdtb季節, 1)))
 
         Assert.Matches(" りんご +A-100 +レッド +ラージ ", fncPreview()(0)(3))
@@ -62,7 +62,7 @@ Public Class PreviewTests
         If fncInProgram(Me) Then Return
         subWrite("Handy/HtRecv.txt", ROW, "00001,1,0,0,0,0,0,0,0,26/12/16 10:20:00,正常")
         subWrite("Handy/Data_Bak/H261216102000.dat", "1000001")
-        fncStart()
+        subStart()
 
         subKey(Keys.F9)
         Assert.Equal("表示する 受信データの行を指定して下さい", fncMsg())

@@ -19,7 +19,7 @@ Public Class ReceiveTests
         subWrite("t1/Ht.dat", HT10, HT21, HT99)
         subWrite("t1/Uri.dat", URI60)
         subWrite("t2/Ht.dat", HT10, HT10)
-        fncStart()
+        subStart()
         subPort()
 
         subKey(Keys.F11)
@@ -44,7 +44,7 @@ Public Class ReceiveTests
     <Fact> Public Sub 受信_データなし()
         If fncInProgram(Me) Then Return
         File.WriteAllText(fncPath("Ht.dat"), "")
-        fncStart()
+        subStart()
         subPort()
         subKey(Keys.F11)
         subTerminal("Ht.dat")
@@ -57,7 +57,7 @@ Public Class ReceiveTests
     '=== ターミナル側の中止 (CAN CAN) の後は待機を続け、待機中の 中止(F3) と 終了(F1) で終わる ===
     <Fact> Public Sub 受信_中止()
         If fncInProgram(Me) Then Return
-        fncStart()
+        subStart()
         subPort()
         subKey(Keys.F11)
         fncShell("head -c 1 COM1.handy > /dev/null; printf '\030\030' > COM1.handy")
@@ -75,7 +75,7 @@ Public Class ReceiveTests
     <Fact> Public Sub 受信_ブロック破損()
         If fncInProgram(Me) Then Return
         subWrite("Ht.dat", Enumerable.Repeat(HT21, 30).ToArray)
-        fncStart()
+        subStart()
         subPort()
         subKey(Keys.F11)
         fncShell("sb --ymodem Ht.dat < COM1.handy 2>/dev/null | perl -e '$|=1; while (sysread(STDIN, $b, 1)) { $b = chr(ord($b) ^ 1) if ++$n == 300; syswrite(STDOUT, $b) }' > COM1.handy")
@@ -88,7 +88,7 @@ Public Class ReceiveTests
     <Fact> Public Sub 受信_モデム()
         If fncInProgram(Me) Then Return
         subSetIni("Handy_B.xml", "XmlModem", "1")
-        fncStart()
+        subStart()
         subPort()
         subKey(Keys.F11)
         Assert.Equal("モデム機能は未対応", fncMsg())

@@ -26,7 +26,7 @@ Public Class SendTests
         If fncInProgram(Me) Then Return
         fncSQL("TRUNCATE HONBU_RECV")
         subWrite("Handy/HtRecv.txt", ROW, "00001,1,0,0,0,0,0,0,0,26/12/16 10:20:00,正常")
-        fncStart()
+        subStart()
         subKey(Keys.F7)
         Assert.Equal("受信データはありません", fncMsg())
 
@@ -59,7 +59,7 @@ Public Class SendTests
         fncSQL("TRUNCATE HONBU_RECV")
         subWrite("Handy/HtRecv.txt", ROW)
         subWrite("Handy/HtALL.dat", "A" & ReceiveTests.HT10, "A1000001")
-        fncStart()
+        subStart()
         Dim frmSend As DALDEVIA.frmToDB = fncToDB(True)
         Assert.Contains("F5", fncMsg())
         Assert.Equal({"1000001"}, File.ReadAllLines(fncPath("Handy/HtErr.dat")))
@@ -87,7 +87,7 @@ Public Class SendTests
         subSetIni("Handy_B.xml", "XmlErrOK", "1")
         subWrite("Handy/HtRecv.txt", ROW)
         subWrite("Handy/HtALL.dat", "A" & ReceiveTests.HT10, "A1000001")
-        fncStart()
+        subStart()
         fncToDB(True)
         Assert.Equal("本部へ 1 件 送信しました。", fncMsg())
         subIdle()

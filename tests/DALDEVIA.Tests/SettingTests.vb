@@ -17,7 +17,7 @@ Public Class SettingTests
     '=== 空のパスワードは 中止 で戻る、正しいパスワードで設定、保存した速度を次の起動で読む ===
     <Fact> Public Sub 設定()
         If fncInProgram(Me) Then Return
-        fncStart()
+        subStart()
         subPassWord("")
         Assert.Equal("パスワードが違います。処理を終了します。", fncMsg())
         subIdle()
@@ -47,7 +47,7 @@ Public Class SettingTests
     '=== F5: HtErr.dat が無い時はメッセージ、有る時は MT0602 を起動し 終わるまで画面の操作を止める ===
     <Fact> Public Sub エラーデータ表示()
         If fncInProgram(Me) Then Return
-        fncStart()
+        subStart()
         subKey(Keys.F5)
         Assert.Equal("エラーのデータはありません", fncMsg())
         subIdle()

@@ -11,7 +11,7 @@ Public Class StartTests
         subSetIni("Handy_B.xml", "XmlErrOK", "1")
         subWrite("Handy/HtRecv.txt", "00001,1,0,0,0,0,0,0,0,26/12/01 10:00:00,正常", _
                  "00003,0,2,0,0,0,0,0,0,26/12/03 10:00:00,正常", "00002,0,0,3,0,0,0,0,0,26/12/02 10:00:00,正常")
-        fncStart()
+        subStart()
 
         Assert.Equal("ハンディー 受信処理|本店 バックオフィス|Ver 1.0.0.0|部署番号:|1|端末番号:|1|担当者:|42", _
             fncUI(Function() String.Join("|", frmMain.CntHP.Controls.Cast(Of Control).Select(Function(c) c.Text))))
@@ -24,7 +24,7 @@ Public Class StartTests
     <Fact> Public Sub 起動_設定ファイルなし()
         If fncInProgram(Me) Then Return
         File.Delete(fncPath("INI/Handy_B.xml"))
-        fncStart(False)
+        subStart(False)
         Assert.Contains("Handy_B.xml", fncMsg())
         subWaitEnd()
     End Sub
@@ -33,7 +33,7 @@ Public Class StartTests
     <Fact> Public Sub 起動_DB接続不可()
         If fncInProgram(Me) Then Return
         subSetIni("初期設定.xml", "XmlDBName", "daldevia_none")
-        fncStart(False)
+        subStart(False)
         Assert.Contains("daldevia_none", fncMsg())
         subWaitEnd()
     End Sub
@@ -42,7 +42,7 @@ Public Class StartTests
     <Fact> Public Sub 履歴消去()
         If fncInProgram(Me) Then Return
         subWrite("Handy/HtRecv.txt", "00001,1,0,0,0,0,0,0,0,26/12/01 10:00:00,正常" & ROW_SENT, "00002,1,0,0,0,0,0,0,0,26/12/02 10:00:00,正常")
-        fncStart()
+        subStart()
 
         subKey(Keys.F2)
         Assert.Contains("未送信", fncMsg())
@@ -63,7 +63,7 @@ Public Class StartTests
         If fncInProgram(Me) Then Return
         subWrite("Handy/HtRecv.txt", "00001,5,0,0,0,0,0,0,0,26/12/01 10:00:00,正常" & ROW_SENT, _
                  "00002,12,0,0,0,0,0,0,0,26/12/02 10:00:00,正常", "00003,0,0,0,0,0,0,0,0,26/12/03 10:00:00,正常,26/12/06 09:00:00,○")
-        fncStart()
+        subStart()
         Dim objClick = Function(intColumn As Integer) As String
                            subAsync(Sub() GetType(ListView).GetMethod("OnColumnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
                                         .Invoke(frmMain.lsv履歴, New Object() {New ColumnClickEventArgs(intColumn)}))
@@ -79,7 +79,7 @@ Public Class StartTests
     '=== Shift を押す間は 設定 のバー ===
     <Fact> Public Sub 設定バー()
         If fncInProgram(Me) Then Return
-        fncStart()
+        subStart()
         subKey(Keys.ShiftKey)
         subIdle()
         Assert.Equal("False True", fncUI(Function() frmMain.btn02.Visible & " " & frmMain.btn04.Visible))
@@ -96,7 +96,7 @@ Public Class StartTests
         File.SetLastWriteTime(fncPath("Handy/Data_Bak/H261001100000.dat"), Now.AddMonths(-3))
         subWrite("Handy/Data_Bak/H261201100000.dat", "new")
         subWrite("Handy/Handy.Log", New String("x"c, 1000000))
-        fncStart()
+        subStart()
 
         subKey(Keys.F1)
         subWaitEnd()

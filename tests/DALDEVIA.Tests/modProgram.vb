@@ -87,7 +87,7 @@ Public Module modProgram
     '******************************************************************************
     '*　処理概要   :　プログラムの起動 (My.Application の入口) と 起動処理の完了待ち
     '******************************************************************************
-    Public Function fncStart(Optional ByVal blnWait As Boolean = True) As DALDEVIA.frmMT0601
+    Public Sub subStart(Optional ByVal blnWait As Boolean = True)
 
         mthrUI = New Thread(Sub() GetType(DALDEVIA.frmMT0601).Assembly.EntryPoint.Invoke(Nothing, New Object() {New String() {}}))
         mthrUI.SetApartmentState(ApartmentState.STA)
@@ -98,9 +98,8 @@ Public Module modProgram
         If blnWait Then
             subIdle()
         End If
-        Return frmMain
 
-    End Function
+    End Sub
 
     '=== プログラムの終了待ち ===
     Public Sub subWaitEnd()
