@@ -35,7 +35,7 @@ Public Class ListViewItemComparer
             mintColumn = intColumn
         End Sub
 
-        Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
+        Public Overridable Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
             Return fncCompare(x, y, mintColumn)
         End Function
 
@@ -43,16 +43,14 @@ Public Class ListViewItemComparer
 
     '=== 降順 ===
     Public Class Descending
-        Implements IComparer
-
-        Private mintColumn As Integer
+        Inherits Ascending
 
         Public Sub New(ByVal intColumn As Integer)
-            mintColumn = intColumn
+            MyBase.New(intColumn)
         End Sub
 
-        Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
-            Return fncCompare(y, x, mintColumn)
+        Public Overrides Function Compare(ByVal x As Object, ByVal y As Object) As Integer
+            Return MyBase.Compare(y, x)
         End Function
 
     End Class
