@@ -130,18 +130,19 @@ Public Module modYRecv
     End Function
 
     '******************************************************************************
-    '*　処理概要   :　中止 (F3 中止, F1 終了)
-    '*　戻り値     :　2
+    '*　処理概要   :　受信の打切り　ターミナルへ中止 (CAN CAN) を送る
+    '*　戻り値     :　intCode (gstrErrMsg の 1, 2, 4～6)
     '*　備考       :　待機中に 終了 で画面が閉じた時、Mono の DoEvents はメッセージループの終了要求を
     '*　　　　　　　　読み捨て、閉じた画面には再び送れないので、画面なしで終了を要求する
     '******************************************************************************
-    Private Function fncCancel() As Integer
+    Private Function fncAbort(ByVal intCode As Integer) As Integer
 
-        If Application.OpenForms.Count = 0 Then
+        subSend(CAN, CAN)
+        If intCode = 2 AndAlso Application.OpenForms.Count = 0 Then
             My.Application.ApplicationContext.MainForm = Nothing
             Application.ExitThread()
         End If
-        Return 2
+        Return intCode
 
     End Function
 
@@ -175,8 +176,7 @@ Public Module modYRecv
                 subSend(bytAnswer)
                 intRet = fncRead(bytBlock, 0, 1, WAIT_MS)
                 If intRet < 0 Then
-                    subSend(CAN, CAN)
-                    Return fncCancel()              '=== ２：中止 ===
+                    Return fncAbort(2)              '=== ２：中止 ===
                 End If
 
                 If intRet = 0 Then
@@ -184,8 +184,7 @@ Public Module modYRecv
                     If blnAnswered Then
                         intTimeout += 1
                         If intTimeout > MAX_RETRY Then
-                            subSend(CAN, CAN)
-                            Return 1                '=== １：応答なし ===
+                            Return fncAbort(1)                '=== １：応答なし ===
                         End If
                         bytAnswer = If(blnHeader OrElse intNext = 1, New Byte() {CRC}, New Byte() {NAK})
                     End If
@@ -218,8 +217,7 @@ Public Module modYRecv
 
                         intRet = fncRead(bytBlock, 0, intLength + 4, 1000)
                         If intRet < 0 Then
-                            subSend(CAN, CAN)
-                            Return fncCancel()      '=== ２：中止 ===
+                            Return fncAbort(2)      '=== ２：中止 ===
                         End If
                         If intRet = 0 _
                             OrElse (bytBlock(0) Xor bytBlock(1)) <> &HFF _
@@ -227,8 +225,7 @@ Public Module modYRecv
                             '=== 不正なブロック: 再送要求 ===
                             intRetry += 1
                             If intRetry > MAX_RETRY Then
-                                subSend(CAN, CAN)
-                                Return 4            '=== ４：再送回数オーバー ===
+                                Return fncAbort(4)            '=== ４：再送回数オーバー ===
                             End If
                             System.Threading.Thread.Sleep(100)
                             gobjSerialPort.DiscardInBuffer()
@@ -241,8 +238,7 @@ Public Module modYRecv
                         If Not blnHeader AndAlso intBlock = ((intNext - 1) And &HFF) Then
                             bytAnswer = If(intBlock = 0, New Byte() {ACK, CRC}, New Byte() {ACK})   '=== 同じブロックの再送 ===
                         ElseIf intBlock <> (intNext And &HFF) Then
-                            subSend(CAN, CAN)
-                            Return 5                            '=== ５：ブロック番号不正 ===
+                            Return fncAbort(5)                            '=== ５：ブロック番号不正 ===
                         ElseIf blnHeader Then
                             '=== ファイル情報: ファイル名 NUL サイズ ... ===
                             Dim strInfo() As String = Encoding.ASCII.GetString(bytBlock, 2, intLength).Split(Chr(0))
@@ -264,8 +260,7 @@ Public Module modYRecv
                             Try
                                 objFile = New FileStream(gstrAPL_PATH & "\Handy\" & gudtRcvInfo.strFileName, FileMode.Create)
                             Catch ex As Exception
-                                subSend(CAN, CAN)
-                                Return 6                        '=== ６：書込み不可 ===
+                                Return fncAbort(6)                        '=== ６：書込み不可 ===
                             End Try
                             intFiles += 1
                             frmMT0601.ProgressBar1.Maximum = Math.Max(1, gudtRcvInfo.intSize)
