@@ -29,6 +29,14 @@ gcc -shared -fPIC -O2 -o "$ROOT/stubs/handy/ptymodem.so" "$ROOT/stubs/handy/ptym
 # a display for the program and the tests: the one given, or an Xvfb of our own
 if [ -z "${DISPLAY:-}" ]; then
     export DISPLAY=:77
-    [ -e /tmp/.X11-unix/X77 ] || { Xvfb "$DISPLAY" -screen 0 1280x1024x24 -nolisten tcp >/dev/null 2>&1 & sleep 2; }
+    # a lock or socket left by an Xvfb that has ended does not count: only one that answers
+    x_up() { socat -u OPEN:/dev/null UNIX-CONNECT:/tmp/.X11-unix/X77 2>/dev/null; }
+    if ! x_up; then
+        rm -f /tmp/.X77-lock /tmp/.X11-unix/X77
+        Xvfb "$DISPLAY" -screen 0 1280x1024x24 -nolisten tcp >/dev/null 2>&1 &
+        for i in $(seq 50); do x_up && break; sleep 0.2; done
+    fi
 fi
 export MONO_IOMAP=all
+# Mono's Encoding.Default follows the locale: HtRecv.txt and Handy.Log keep their Japanese only in a UTF-8 one
+export LC_ALL=C.UTF-8
