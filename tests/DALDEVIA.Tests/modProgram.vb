@@ -56,11 +56,10 @@ Public Module modProgram
 
         Dim strBase As String = AppDomain.CurrentDomain.BaseDirectory
         Dim strDir As String = Path.Combine(Path.GetTempPath(), "daldevia-" & strMethod & "-" & Guid.NewGuid.ToString("N"))
-        Dim strIni As String = Path.Combine(strDir, "INI/初期設定.xml")
-        Dim objEnc As Encoding = Encoding.GetEncoding("Shift_JIS")
 
         FileIO.FileSystem.CopyDirectory(strBase, strDir)
-        File.WriteAllText(strIni, File.ReadAllText(strIni, objEnc).Replace("<XmlDBName>daldevia<", "<XmlDBName>daldevia_test<"), objEnc)
+        gstrDir = strDir
+        subSetIni("初期設定.xml", "XmlDBName", "daldevia_test")
 
         Dim objInfo As New ProcessStartInfo("mono", "--debug DALDEVIA.Tests.exe " & objTest.GetType.FullName & " " & strMethod)
         objInfo.WorkingDirectory = strDir
