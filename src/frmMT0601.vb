@@ -113,6 +113,7 @@ Public Class frmMT0601
             MessageBox.Show(strMsg, "確認", _
                 MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Me.Close()
+            Exit Sub
         End If
 
         '2015.4.30 MATE仕様変更用 START
@@ -147,6 +148,7 @@ Public Class frmMT0601
             MessageBox.Show(strMsg, "確認", _
                 MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Me.Close()
+            Exit Sub
         End If
         lblDataKeta.Text = gintDataKeta.ToString & "桁モード"
 
@@ -409,16 +411,18 @@ Public Class frmMT0601
             btn11.Enabled = False
             ProgressBar1.Visible = True
 
-            subRecievEndress(blnModem)
+            Try
+                subRecievEndress(blnModem)
+            Finally
+                fncPortClose()
 
-            fncPortClose()
-
-            btn02.Enabled = True
-            btn05.Enabled = True
-            btn07.Enabled = True
-            btn09.Enabled = True
-            btn11.Enabled = True
-            ProgressBar1.Visible = False
+                btn02.Enabled = True
+                btn05.Enabled = True
+                btn07.Enabled = True
+                btn09.Enabled = True
+                btn11.Enabled = True
+                ProgressBar1.Visible = False
+            End Try
         Else
             MessageBox.Show(strMsg, "確認", _
                 MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -644,58 +648,63 @@ Public Class frmMT0601
         Dim strLineData As String
         Dim strKubn As String
 
-        ' 区分毎の件数 を求める
-        While (Not Microsoft.VisualBasic.FileSystem.EOF(lngFr_S))
+        Try
+            ' 区分毎の件数 を求める
+            While (Not Microsoft.VisualBasic.FileSystem.EOF(lngFr_S))
 
-            strLineData = LineInput(lngFr_S)
+                strLineData = LineInput(lngFr_S)
 
-            If blnHtdat = True Then
-                ' Only Ht.dat lines gain a leading "A" in HtALL.dat. The counts below still read
-                ' the unprefixed line.
-                PrintLine(lngFr_D, "A" & strLineData)
-            Else
-                PrintLine(lngFr_D, strLineData)
-            End If
-
-            '==== 店番 ====2015.4.30 MATE仕様変更用 
-            mstr店番 = strLineData.Substring(2, 5)
-
-            ' Lines of six characters or fewer are still copied to the destination but are not
-            ' counted in any column.
-            If strLineData.Length >= 6 Then
-                strKubn = strLineData.Substring(0, 2)
-
-                ' Each index matches a history column: 1 棚卸, 2 発注, 3 返品, 4 検品, 5 出庫, 6 入庫, 7 売上, 8
-                ' その他.
-                If (strKubn = "10") OrElse (strKubn = "11") Then
-                    mintCnt(1) += 1
-                ElseIf (strKubn = "20") Then
-                    mintCnt(2) += 1
-                ElseIf (strKubn = "50") Then
-                    mintCnt(3) += 1
-                ElseIf (strKubn = "21") OrElse (strKubn = "22") _
-                    OrElse (strKubn = "28") OrElse (strKubn = "29") Then
-                    mintCnt(4) += 1
-                ElseIf (strKubn = "40") Then
-                    mintCnt(5) += 1
-                ElseIf (strKubn = "41") Then
-                    mintCnt(6) += 1
-                ElseIf (strKubn = "60") Then
-                    mintCnt(7) += 1
-                ElseIf (strKubn = "71") OrElse (strKubn = "72") OrElse (strKubn = "73") Then
-                    mintCnt(7) += 1
-                ElseIf (strKubn = "61") Then
-                ElseIf (strKubn = "69") Then
-                ElseIf (strKubn = "68") Then
+                If blnHtdat = True Then
+                    ' Only Ht.dat lines gain a leading "A" in HtALL.dat. The counts below still read
+                    ' the unprefixed line.
+                    PrintLine(lngFr_D, "A" & strLineData)
                 Else
-                    mintCnt(8) += 1
+                    PrintLine(lngFr_D, strLineData)
                 End If
-            End If
-        End While
 
-        ' クローズ
-        FileClose(lngFr_S)
-        FileClose(lngFr_D)
+                '==== 店番 ====2015.4.30 MATE仕様変更用 
+                ' 店番の桁に満たない行 (末尾の空行など) は 直前の店番のまま
+                If strLineData.Length >= 7 Then
+                    mstr店番 = strLineData.Substring(2, 5)
+                End If
+
+                ' Lines of six characters or fewer are still copied to the destination but are not
+                ' counted in any column.
+                If strLineData.Length >= 6 Then
+                    strKubn = strLineData.Substring(0, 2)
+
+                    ' Each index matches a history column: 1 棚卸, 2 発注, 3 返品, 4 検品, 5 出庫, 6 入庫, 7 売上, 8
+                    ' その他.
+                    If (strKubn = "10") OrElse (strKubn = "11") Then
+                        mintCnt(1) += 1
+                    ElseIf (strKubn = "20") Then
+                        mintCnt(2) += 1
+                    ElseIf (strKubn = "50") Then
+                        mintCnt(3) += 1
+                    ElseIf (strKubn = "21") OrElse (strKubn = "22") _
+                        OrElse (strKubn = "28") OrElse (strKubn = "29") Then
+                        mintCnt(4) += 1
+                    ElseIf (strKubn = "40") Then
+                        mintCnt(5) += 1
+                    ElseIf (strKubn = "41") Then
+                        mintCnt(6) += 1
+                    ElseIf (strKubn = "60") Then
+                        mintCnt(7) += 1
+                    ElseIf (strKubn = "71") OrElse (strKubn = "72") OrElse (strKubn = "73") Then
+                        mintCnt(7) += 1
+                    ElseIf (strKubn = "61") Then
+                    ElseIf (strKubn = "69") Then
+                    ElseIf (strKubn = "68") Then
+                    Else
+                        mintCnt(8) += 1
+                    End If
+                End If
+            End While
+        Finally
+            ' クローズ
+            FileClose(lngFr_S)
+            FileClose(lngFr_D)
+        End Try
 
     End Sub
 
@@ -1501,7 +1510,8 @@ Public Class frmMT0601
 
                     '--- 仕入先名称取得 START ---
                     If strKubun = "21" Or strKubun = "22" Or strKubun = "50" Then
-                        If strSiire <> strFields(9) Then
+                        ' 仕入先以外の行で名称を消した後は 同じ仕入先でも読み直す
+                        If strSiire <> strFields(9) Or strSiireNM = "" Then
                             With gobjSIIRE
                                 .mintKAISYA = gintIni会社
                                 .mintCD = CInt(strFields(9))

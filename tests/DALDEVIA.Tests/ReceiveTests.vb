@@ -13,12 +13,12 @@ Public Class ReceiveTests
             Function(r) String.Join(",", r.SubItems.Cast(Of ListViewItem.ListViewSubItem).Take(9).Select(Function(c) c.Text)))))
     End Function
 
-    '=== ２台の受信: Handy\ に到着、HtALL.dat (先頭 "A")・UriALL.dat、Data_Bak、履歴の行、ログ ===
+    '=== ２台の受信: Handy\ に到着、HtALL.dat (先頭 "A")・UriALL.dat、Data_Bak、履歴の行、ログ、末尾の空行は写すだけ ===
     <Fact> Public Sub 受信()
         If fncInProgram(Me) Then Return
         subWrite("t1/Ht.dat", HT10, HT21, HT99)
         subWrite("t1/Uri.dat", URI60)
-        subWrite("t2/Ht.dat", HT10, HT10)
+        subWrite("t2/Ht.dat", HT10, HT10, "")
         subStart()
         subPort()
 
@@ -31,7 +31,7 @@ Public Class ReceiveTests
         subIdle()
 
         Assert.Equal(File.ReadAllText(fncPath("t2/Ht.dat")), File.ReadAllText(fncPath("Handy/Ht.dat")))
-        Assert.Equal({"A" & HT10, "A" & HT21, "A" & HT99, "A" & HT10, "A" & HT10}, File.ReadAllLines(fncPath("Handy/HtALL.dat")))
+        Assert.Equal({"A" & HT10, "A" & HT21, "A" & HT99, "A" & HT10, "A" & HT10, "A"}, File.ReadAllLines(fncPath("Handy/HtALL.dat")))
         Assert.Equal({URI60}, File.ReadAllLines(fncPath("Handy/UriALL.dat")))
         Assert.Equal("00001,2,,,,,,,|00001,1,,,1,,,1,1", fncRows())
         Dim strTime() As String = File.ReadAllLines(fncPath("Handy/HtRecv.txt")).Select(Function(l) fncAnyTrim(l.Split(","c)(9), Nothing)).ToArray
