@@ -1398,7 +1398,7 @@ Public Class frmMT0601
         Dim strSiire As String = ""
         Dim strTenpoNM As String = ""
         Dim strSiireNM As String = ""
-        Dim intWid的() As Integer
+        Dim intWidth() As Integer
         Dim strHinban As String = ""
         Dim strColor As String = ""
         Dim strSsize As String = ""
@@ -1423,22 +1423,22 @@ Public Class frmMT0601
                 ' The widths must use the same 14 settings as the sum in fncReadHandyIni, and
                 ' their order fixes the field indexes read below. A line that does not fit these
                 ' widths raises an exception that is caught below, and that stops the load.
-                ReDim intWid的(13)
-                intWid的(0) = CInt(gudtMyIni.Xml桁数_区分)
-                intWid的(1) = CInt(gudtMyIni.Xml桁数_店番)
-                intWid的(2) = CInt(gudtMyIni.Xml桁数_号機)
-                intWid的(3) = CInt(gudtMyIni.Xml桁数_汎用)
-                intWid的(4) = CInt(gudtMyIni.Xml桁数_JAN)
-                intWid的(5) = CInt(gudtMyIni.Xml桁数_数量)
-                intWid的(6) = CInt(gudtMyIni.Xml桁数_日付)
-                intWid的(7) = CInt(gudtMyIni.Xml桁数_時刻)
-                intWid的(8) = CInt(gudtMyIni.Xml桁数_担当)
-                intWid的(9) = CInt(gudtMyIni.Xml桁数_仕入先)
-                intWid的(10) = CInt(gudtMyIni.Xml桁数_帳合先)
-                intWid的(11) = CInt(gudtMyIni.Xml桁数_原価)
-                intWid的(12) = CInt(gudtMyIni.Xml桁数_売価)
-                intWid的(13) = CInt(gudtMyIni.Xml桁数_部門FLG)
-                .SetFieldWidths(intWid的)
+                ReDim intWidth(13)
+                intWidth(0) = CInt(gudtMyIni.Xml桁数_区分)
+                intWidth(1) = CInt(gudtMyIni.Xml桁数_店番)
+                intWidth(2) = CInt(gudtMyIni.Xml桁数_号機)
+                intWidth(3) = CInt(gudtMyIni.Xml桁数_汎用)
+                intWidth(4) = CInt(gudtMyIni.Xml桁数_JAN)
+                intWidth(5) = CInt(gudtMyIni.Xml桁数_数量)
+                intWidth(6) = CInt(gudtMyIni.Xml桁数_日付)
+                intWidth(7) = CInt(gudtMyIni.Xml桁数_時刻)
+                intWidth(8) = CInt(gudtMyIni.Xml桁数_担当)
+                intWidth(9) = CInt(gudtMyIni.Xml桁数_仕入先)
+                intWidth(10) = CInt(gudtMyIni.Xml桁数_帳合先)
+                intWidth(11) = CInt(gudtMyIni.Xml桁数_原価)
+                intWidth(12) = CInt(gudtMyIni.Xml桁数_売価)
+                intWidth(13) = CInt(gudtMyIni.Xml桁数_部門FLG)
+                .SetFieldWidths(intWidth)
             End With
 
             '--- テキストファイルデータの読込み ---
