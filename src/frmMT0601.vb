@@ -1641,7 +1641,7 @@ Public Class frmMT0601
         Dim objEncoding As Encoding = Encoding.GetEncoding("Shift_JIS")
         Dim objXmlSer As XmlSerializer
         Dim strXmlPath As String
-        Dim springData() As String
+        Dim strSplitData() As String
         Dim intUseCYOUAI As Integer
 
         strXmlPath = Application.StartupPath & "\INI\" & "MT0302_仕入入力.xml"
@@ -1656,8 +1656,8 @@ Public Class frmMT0601
             End Using
             ' Returns the second comma-separated item of Xml帳合先, e.g. "x,1" gives 1. Fewer than
             ' two items, or a non-numeric value, fall into the general catch and return -2.
-            springData = Split(xmlMyXmlData.Xml帳合先, ",")
-            intUseCYOUAI = CInt(springData(1))
+            strSplitData = Split(xmlMyXmlData.Xml帳合先, ",")
+            intUseCYOUAI = CInt(strSplitData(1))
 
         Catch ex As System.IO.FileNotFoundException
             ' -1 is returned only when the file itself is absent.
