@@ -335,13 +335,11 @@ Public Class frmMT0601
     Public Sub subLoad受信履歴()
 
         Dim strTextFile As String
-        Dim strCsvFile As String
         Dim strLine() As String
         Dim lvwRow As System.Windows.Forms.ListViewItem
         Dim intPos As Integer
 
         strTextFile = Application.StartupPath + "\Handy\HtRecv.txt"
-        strCsvFile = ","
 
         lsv履歴.Items.Clear()
         ' The sorter is cleared so the list is not re-sorted on every Add; callers sort once
@@ -355,7 +353,7 @@ Public Class frmMT0601
         Using MyReader As New TextFieldParser( _
              strTextFile, System.Text.Encoding.Default)
 
-            MyReader.SetDelimiters(strCsvFile)
+            MyReader.SetDelimiters(",")
 
             While Not MyReader.EndOfData
                 strLine = MyReader.ReadFields()
