@@ -1175,9 +1175,7 @@ Public Class frmMT0601
 
         Dim strLoadPath As String = Application.StartupPath & "\Handy\Data_Bak"
         Dim strFileName As String = ""
-        Dim intRet As Integer
 
-        intRet = 0
         lblStatus.Text = ""
 
         '=== 印刷データを選択する === 
