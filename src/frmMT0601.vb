@@ -666,7 +666,7 @@ Public Class frmMT0601
                     mstr店番 = strLineData.Substring(2, 5)
                 End If
 
-                ' Lines of six characters or fewer are still copied to the destination but are not
+                ' Lines shorter than six characters are still copied to the destination but are not
                 ' counted in any column.
                 If strLineData.Length >= 6 Then
                     strKubn = strLineData.Substring(0, 2)
