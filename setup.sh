@@ -13,7 +13,12 @@ if [ ${#need[@]} -gt 0 ]; then
     DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${need[@]}" >/dev/null
 fi
 
-pg_lsclusters -h | grep -q '^15 *main.*online' || pg_ctlcluster 15 main start
+if ! pg_lsclusters -h | grep -q '^15 *main.*online'; then
+    # a socket lock left by a server that has ended does not count, though its PID may now be another process's
+    lock=/var/run/postgresql/.s.PGSQL.5432.lock
+    if [ -f "$lock" ] && ! ps -p "$(head -1 "$lock")" -o comm= | grep -q '^postgres'; then rm -f "$lock"; fi
+    pg_ctlcluster 15 main start
+fi
 as_pg() { su postgres -c "psql -qtAX $*"; }
 [ "$(as_pg "-c \"SELECT 1 FROM pg_roles WHERE rolname = 'daldevia'\"")" = 1 ] ||
     as_pg "-c \"CREATE ROLE daldevia LOGIN PASSWORD 'daldevia'\""
