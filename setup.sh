@@ -14,9 +14,10 @@ if [ ${#need[@]} -gt 0 ]; then
 fi
 
 if ! pg_lsclusters -h | grep -q '^15 *main.*online'; then
-    # a socket lock left by a server that has ended does not count, though its PID may now be another process's
-    lock=/var/run/postgresql/.s.PGSQL.5432.lock
-    if [ -f "$lock" ] && ! ps -p "$(head -1 "$lock")" -o comm= | grep -q '^postgres'; then rm -f "$lock"; fi
+    # a socket lock left by a server that has ended does not count, though its PID may live on (a zombie, another
+    # process): only a server that answers on the socket
+    sock=/var/run/postgresql/.s.PGSQL.5432
+    socat -u OPEN:/dev/null UNIX-CONNECT:$sock 2>/dev/null || rm -f "$sock.lock"
     pg_ctlcluster 15 main start
 fi
 as_pg() { su postgres -c "psql -qtAX $*"; }
