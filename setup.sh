@@ -13,11 +13,13 @@ if [ ${#need[@]} -gt 0 ]; then
     DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${need[@]}" >/dev/null
 fi
 
+# a lock left by a server that has ended does not count, though its PID may live on (a zombie, another process):
+# only a server that answers on its socket
+answers() { socat -u OPEN:/dev/null UNIX-CONNECT:"$1" 2>/dev/null; }
+
 if ! pg_lsclusters -h | grep -q '^15 *main.*online'; then
-    # a socket lock left by a server that has ended does not count, though its PID may live on (a zombie, another
-    # process): only a server that answers on the socket
     sock=/var/run/postgresql/.s.PGSQL.5432
-    socat -u OPEN:/dev/null UNIX-CONNECT:$sock 2>/dev/null || rm -f "$sock.lock"
+    answers $sock || rm -f "$sock.lock"
     pg_ctlcluster 15 main start
 fi
 as_pg() { su postgres -c "psql -qtAX $*"; }
@@ -35,12 +37,10 @@ gcc -shared -fPIC -O2 -o "$ROOT/stubs/handy/ptymodem.so" "$ROOT/stubs/handy/ptym
 # a display for the program and the tests: the one given, or an Xvfb of our own
 if [ -z "${DISPLAY:-}" ]; then
     export DISPLAY=:77
-    # a lock or socket left by an Xvfb that has ended does not count: only one that answers
-    x_up() { socat -u OPEN:/dev/null UNIX-CONNECT:/tmp/.X11-unix/X77 2>/dev/null; }
-    if ! x_up; then
+    if ! answers /tmp/.X11-unix/X77; then
         rm -f /tmp/.X77-lock /tmp/.X11-unix/X77
         Xvfb "$DISPLAY" -screen 0 1280x1024x24 -nolisten tcp >/dev/null 2>&1 &
-        for i in $(seq 50); do x_up && break; sleep 0.2; done
+        for i in $(seq 50); do answers /tmp/.X11-unix/X77 && break; sleep 0.2; done
     fi
 fi
 export MONO_IOMAP=all
